@@ -688,6 +688,8 @@ Partial Public Class DataViewerForm
                     ' When no id is found for the path, nothing is reloaded and the form keeps its
                     ' current contents.
                     If nextLogFileId.HasValue Then
+                        logFileId = nextLogFileId.Value
+                        fileName = nextLogFile.FileName
                         ' Update the form title and load data for the next file
                         Me.Text = $"Data Viewer - {nextLogFile.FileName}"
                         LoadDataForFile(nextLogFileId.Value)

@@ -184,6 +184,8 @@ Partial Public Class DataViewerForm
                             Dim newLogFileId = dbHelper.GetLogFileId(targetFile.FilePath)
 
                             If newLogFileId.HasValue Then
+                                logFileId = newLogFileId.Value
+                                fileName = targetFile.FileName
                                 ' Reload the current form with the new file
                                 Me.Text = $"Data Viewer - {targetFile.FileName}"
                                 LoadDataForFile(newLogFileId.Value)
@@ -278,6 +280,7 @@ Partial Public Class DataViewerForm
 
             ' Update current log file ID
             logFileId = newLogFileId.Value
+            fileName = selectedFile.FileName
 
             ' Update form title
             Me.Text = $"Data Viewer - {selectedFile.FileName}"

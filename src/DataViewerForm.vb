@@ -44,16 +44,14 @@ Partial Public Class DataViewerForm
 
     Private logFileId As Long
     ''' <summary>
-    ''' These three fields are ReadOnly, so only a constructor can set them, and they stay fixed for
-    ''' the life of the form. logFileId and currentFileIndex are the fields that can change after
-    ''' construction.
+    ''' fileName follows the log shown, as logFileId and currentFileIndex do. The two ReadOnly fields
+    ''' below are set only by a constructor and stay fixed for the life of the form.
     ''' </summary>
-    Private ReadOnly fileName As String
+    Private fileName As String
     Private ReadOnly dbHelper As DatabaseHelper
     Private ReadOnly currentDeviceSerialNumber As String
     Private allLogFiles As List(Of LogFileInfo)
     Private currentFileIndex As Integer
-    Private Const OsmTileReferer As String = "https://selneto.local/"
     Private webView2Map As WebView2
     Private chartToolbarFlowPanel As FlowLayoutPanel
     Private panelChartPlotHost As Panel

@@ -185,6 +185,33 @@ End Sub
         ApplySyncedTopRowHeight()
     End Sub
 
+    ''' <summary>
+    ''' Adds one label/value row to the summary table.
+    ''' </summary>
+    Private Sub AddSummaryRow(layout As TableLayoutPanel, rowIndex As Integer, label As String, value As String,
+                              labelFont As Font, valueFont As Font, labelColor As Color, valueColor As Color)
+        layout.RowCount = rowIndex + 1
+        layout.RowStyles.Add(New RowStyle(SizeType.AutoSize))
+        layout.Controls.Add(New Label With {.Text = label, .Font = labelFont, .ForeColor = labelColor, .AutoSize = True, .Margin = New Padding(0, 4, 8, 4)}, 0, rowIndex)
+        layout.Controls.Add(New Label With {.Text = value, .Font = valueFont, .ForeColor = valueColor, .AutoSize = True, .Margin = New Padding(0, 4, 0, 4)}, 1, rowIndex)
+    End Sub
+
+    ''' <summary>
+    ''' Clips the card to a shape whose bottom corners are rounded by SummaryCardCornerRadius.
+    ''' </summary>
+    Private Sub ResizeSummaryCardBottomCorners(sender As Object, e As EventArgs)
+        Dim card = TryCast(sender, Control)
+        If card Is Nothing OrElse card.Width <= 0 OrElse card.Height <= 0 Then Return
+        Dim diameter = 2 * Math.Min(SummaryCardCornerRadius, Math.Min(card.Width, card.Height) \ 2)
+        Using path As New Drawing2D.GraphicsPath()
+            path.AddLine(0, 0, card.Width, 0)
+            path.AddArc(card.Width - diameter, card.Height - diameter, diameter, diameter, 0, 90)
+            path.AddArc(0, card.Height - diameter, diameter, diameter, 90, 90)
+            path.CloseFigure()
+            card.Region = New Region(path)
+        End Using
+    End Sub
+
     Private Sub ApplySyncedTopRowHeight()
         Try
             Dim targetHeight As Integer = MeasureSummaryPanelContentHeight()

@@ -397,6 +397,17 @@ Partial Public Class Form1
         Next
     End Sub
 
+    ''' <summary>
+    ''' Called by a data viewer after it saved new units: the menu checks and the list follow them.
+    ''' </summary>
+    Public Sub OnUnitSettingsChanged(sender As Object, e As EventArgs)
+        LoadAltitudeSettings()
+        LoadTemperatureSettings()
+        LoadSpeedUnitSettings()
+        UpdateMapViewMenuChecks()
+        LoadImportedFiles(currentSortColumn)
+    End Sub
+
 
     ' Summary Report Generation Function
     Private Function GenerateSummaryReport() As SummaryReport
@@ -602,7 +613,7 @@ Partial Public Class Form1
         End Try
     End Sub
 
-    Private ReadOnly Property CurrentSummaryReport As SummaryReport
+    Friend ReadOnly Property CurrentSummaryReport As SummaryReport
         Get
             ' This rebuilds the whole report on every read, reloading the data for every file of
             ' the current device, so callers should read it once and keep the result.

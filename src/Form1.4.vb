@@ -10,6 +10,13 @@ Partial Public Class Form1
     Private Class CopyResult
         Public Property CopiedCount As Integer = 0
         Public Property SkippedCount As Integer = 0
+        Public Property ErrorMessage As String = ""
+
+        Public Sub New(copied As Integer, skipped As Integer, Optional message As String = "")
+            CopiedCount = copied
+            SkippedCount = skipped
+            ErrorMessage = message
+        End Sub
     End Class
 
     Private Class BackupResult
@@ -119,7 +126,7 @@ Partial Public Class Form1
 
             ' Run report generation on background thread
             Dim report As SummaryReport = Await Task.Run(Function()
-                                                             Return dbHelper.GenerateSummaryReport()
+                                                             Return GenerateSummaryReport()
                                                          End Function)
 
             ' Back on UI thread - show the form

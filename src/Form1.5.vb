@@ -143,6 +143,21 @@ Partial Public Class Form1
         End Try
     End Function
 
+    ''' <summary>
+    ''' Imports the data folder's new log files; called on the worker thread of the workflows above.
+    ''' </summary>
+    Private Function ScanExistingFiles() As ScanResult
+        Return ScanFolderAndImportData(GetApplicationDataFolder())
+    End Function
+
+    Private Function ScanBackedUpFiles() As ScanResult
+        Return ScanFolderAndImportData(GetApplicationDataFolder())
+    End Function
+
+    Private Function ScanFolderAndImportData(folder As String) As ScanResult
+        Return scanner.ScanFolder(folder, AddressOf UpdateProgress)
+    End Function
+
 #End Region
 
 #Region "Add Log Files Functionality"
@@ -165,7 +180,6 @@ Partial Public Class Form1
             Using folderDialog As New FolderBrowserDialog()
                 folderDialog.Description = "Select folder containing log files to add"
                 folderDialog.ShowNewFolderButton = False
-                folderDialog.UseDescriptionForTitle = True
 
                 If folderDialog.ShowDialog() = DialogResult.OK Then
                     Dim selectedPath As String = folderDialog.SelectedPath
@@ -313,6 +327,10 @@ Partial Public Class Form1
 #End Region
 
 #Region "Backup Functionality"
+
+    Private Function GetDownloadsFolder() As String
+        Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "Downloads")
+    End Function
 
     ''' <summary>
     ''' Licence gating matches the add-files handler. Every exit path, including the early returns,

@@ -57,6 +57,7 @@ Partial Class Form1
         Me.CleanDataToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.Button1 = New System.Windows.Forms.Button()
         Me.ToolTip1 = New System.Windows.Forms.ToolTip(Me.components)
+        Me.NotifyIcon1 = New System.Windows.Forms.NotifyIcon(Me.components)
         Me.GroupBoxDevice = New System.Windows.Forms.GroupBox()
         Me.cboDeviceSelect = New System.Windows.Forms.ComboBox()
         Me.lblFirmwareVersion = New System.Windows.Forms.Label()

@@ -63,6 +63,15 @@ Public Class SummaryReportForm
     Private Sub ShowLoadingScreen()
     End Sub
 
+    ''' <summary>
+    ''' The figures were converted when the report was made, so a unit change rebuilds it through
+    ''' the main form and redraws it.
+    ''' </summary>
+    Public Sub LoadSummaryData()
+        If mainForm IsNot Nothing Then report = mainForm.CurrentSummaryReport
+        RefreshReport()
+    End Sub
+
     'reports version 1
     Private Function GenerateReportHtml() As String
         ' The page is rebuilt in full on each call. File names are HTML-encoded where they are

@@ -74,7 +74,7 @@ Public Class UserSettings
 
             For Each line In lines
                 ' The limit of 2 keeps any '=' inside a folder path as part of the value.
-                Dim parts = line.Split("="c, 2)
+                Dim parts = line.Split({"="c}, 2)
                 If parts.Length = 2 Then
                     Dim key = parts(0).Trim()
                     ' Trim also strips leading and trailing spaces from the folder path.
