@@ -37,6 +37,7 @@ Public Module TestSupport
     Public Sub ResetState()
         Ui.CloseAll()
         If Directory.Exists(DataFolder) Then Directory.Delete(DataFolder, True)
+        Directory.CreateDirectory(DataFolder)
         If Directory.Exists(Downloads) Then Directory.Delete(Downloads, True)
         Environment.SetEnvironmentVariable("MEDIADEVICES_ROOT", Nothing)
         TrialManager.ResetTrialToCurrentDate()
@@ -97,11 +98,16 @@ Public Module TestSupport
         Return log
     End Function
 
-    Public Function WaitForFile(file As String, Optional seconds As Integer = 10) As String
-        Dim until = DateTime.Now.AddSeconds(seconds)
-        While Not IO.File.Exists(file) AndAlso DateTime.Now < until
+    ''' <summary>
+    ''' What the program handed to the desktop or, where Mono's shell execute does not reach xdg-open
+    ''' (Debian's Mono 6.8 does not), the error dialog the program showed for it.
+    ''' </summary>
+    Public Function DesktopHandOff(opened As String, errorCaption As String) As String
+        Dim until = DateTime.Now.AddSeconds(10)
+        While Not IO.File.Exists(opened) AndAlso Not Ui.Dialogs.Any(Function(d) d.StartsWith(errorCaption)) AndAlso DateTime.Now < until
             Thread.Sleep(50)
         End While
-        Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
+        If IO.File.Exists(opened) Then Return IO.File.ReadAllText(opened).Trim()
+        Return Ui.Dialogs.First(Function(d) d.StartsWith(errorCaption))
     End Function
 End Module
