@@ -89,12 +89,6 @@ Namespace Microsoft.Web.WebView2.WinForms
     Public Class WebView2
         Inherits Control
 
-        Private ReadOnly pageText As New TextBox With {.Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Both, .Dock = DockStyle.Fill, .WordWrap = False}
-
-        Public Sub New()
-            Controls.Add(pageText)
-        End Sub
-
         Public Property AllowExternalDrop As Boolean
         Public Property CreationProperties As Object
         Public Property DefaultBackgroundColor As Color = Color.White
@@ -112,9 +106,18 @@ Namespace Microsoft.Web.WebView2.WinForms
             Return Task.CompletedTask
         End Function
 
+        ''' <summary>The page's HTML becomes the control's Text; its first lines are painted.</summary>
         Friend Sub ShowDocument(htmlContent As String)
-            pageText.Text = htmlContent
+            Text = htmlContent
+            Invalidate()
             RaiseEvent NavigationCompleted(Me, New Core.CoreWebView2NavigationCompletedEventArgs With {.IsSuccess = True})
+        End Sub
+
+        Protected Overrides Sub OnPaint(e As PaintEventArgs)
+            MyBase.OnPaint(e)
+            Dim lineCount = Math.Max(1, ClientSize.Height \ Math.Max(1, Font.Height))
+            Dim visible = String.Join(vbLf, If(Text, "").Split(ControlChars.Lf).Take(lineCount))
+            TextRenderer.DrawText(e.Graphics, visible, Font, ClientRectangle, ForeColor, DefaultBackgroundColor, TextFormatFlags.NoPrefix)
         End Sub
     End Class
 

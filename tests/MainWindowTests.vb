@@ -213,9 +213,9 @@ Public Class MainWindowTests
             Max(Function(f) db.GetLogData(db.GetLogFileId(f.FilePath).Value).Max(Function(p) p.Altitude.Value))
 
         Ui.Run(Sub() main.btnSummaryReport.PerformClick())
-        Ui.WaitFor(Function() Application.OpenForms.OfType(Of SummaryReportForm)().Any(Function(f) f.webView.Controls(0).Text.Contains("Personal Records")))
+        Ui.WaitFor(Function() Application.OpenForms.OfType(Of SummaryReportForm)().Any(Function(f) f.webView.Text.Contains("Personal Records")))
         Dim report = Ui.OpenForm(Of SummaryReportForm)()
-        Dim page = Ui.Run(Function() report.webView.Controls(0).Text)
+        Dim page = Ui.Run(Function() report.webView.Text)
 
         Assert.Contains("<div class='summary-value'>2</div>", page)
         Assert.Contains($"{peak:F1} m</div>", page)
