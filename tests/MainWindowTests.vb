@@ -9,14 +9,6 @@ Public Class MainWindowTests
         ResetState()
     End Sub
 
-    Private Shared Function OpenMain() As Form1
-        Return Ui.Run(Function()
-                          Dim main As New Form1()
-                          main.Show()
-                          Return main
-                      End Function)
-    End Function
-
     Private Shared Function Rows(main As Form1) As List(Of String())
         Return Ui.Run(Function() main.lstLogFiles.Items.Cast(Of ListViewItem)().
                           Select(Function(i) i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(s) s.Text).ToArray()).ToList())

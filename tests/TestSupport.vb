@@ -49,6 +49,15 @@ Public Module TestSupport
         Ui.Dialogs.Clear()
     End Sub
 
+    ''' <summary>The main window, started as the program starts it.</summary>
+    Public Function OpenMain() As Form1
+        Return Ui.Run(Function()
+                          Dim main As New Form1()
+                          main.Show()
+                          Return main
+                      End Function)
+    End Function
+
     ''' <summary>A copy of the sample logs (or of the named ones) in a new folder.</summary>
     Public Function CopyOfSampleLogs(ParamArray names As String()) As String
         Dim folder = Path.Combine(Path.GetTempPath(), "selneto-logs-" & Guid.NewGuid().ToString("N"))

@@ -55,12 +55,8 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub ViewOpensTheChosenLogWithSummaryGridChartMarkerAndScrollBar()
-        Dim main = Ui.Run(Function()
-                              Dim form As New Form1()
-                              form.Show()
-                              form.lstLogFiles.Items(0).Selected = True
-                              Return form
-                          End Function)
+        Dim main = OpenMain()
+        Ui.Run(Sub() main.lstLogFiles.Items(0).Selected = True)
 
         Ui.Post(Sub() main.btnView.PerformClick())
         Ui.WaitFor(Function() Application.OpenForms.OfType(Of DataViewerForm)().Any(Function(v) v.dgvData.RowCount > 0))
@@ -265,11 +261,7 @@ Public Class ViewerTests
 
     <Fact>
     Public Sub UnitsChosenInTheViewerApplyThereAndInTheMainWindowAndReport()
-        Dim main = Ui.Run(Function()
-                              Dim form As New Form1()
-                              form.Show()
-                              Return form
-                          End Function)
+        Dim main = OpenMain()
         Dim report = Ui.Run(Function()
                                 Dim form As New SummaryReportForm(main.CurrentSummaryReport, db, "710549-SLIP0009", main)
                                 form.Show()
