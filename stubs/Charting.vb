@@ -294,8 +294,7 @@ Namespace System.Windows.Forms.DataVisualization.Charting
             Dim client As New RectangleF(0, 0, ClientSize.Width, ClientSize.Height)
             Dim areaRect = area.Position.Place(client)
             If area.InnerPlotPosition.Auto Then
-                areaRect = New RectangleF(areaRect.X + 60, areaRect.Y + 30, Math.Max(1, areaRect.Width - 120), Math.Max(1, areaRect.Height - 70))
-                Return areaRect
+                Return New RectangleF(areaRect.X + 60, areaRect.Y + 30, Math.Max(1, areaRect.Width - 120), Math.Max(1, areaRect.Height - 70))
             End If
             Return area.InnerPlotPosition.Place(areaRect)
         End Function

@@ -98,12 +98,8 @@ Public Module TestSupport
         Dim script = Path.Combine(folder, "xdg-open")
         IO.File.WriteAllText(script, "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & log & "'" & vbLf)
         Process.Start("chmod", "+x '" & script & "'").WaitForExit()
-        Dim pathVariable = Environment.GetEnvironmentVariable("PATH")
-        If Not pathVariable.Contains("selneto-desktop-") Then
-            Environment.SetEnvironmentVariable("PATH", folder & ":" & pathVariable)
-        Else
-            Environment.SetEnvironmentVariable("PATH", folder & ":" & String.Join(":", pathVariable.Split(":"c).Where(Function(p) Not p.Contains("selneto-desktop-"))))
-        End If
+        Dim others = Environment.GetEnvironmentVariable("PATH").Split(":"c).Where(Function(p) Not p.Contains("selneto-desktop-"))
+        Environment.SetEnvironmentVariable("PATH", String.Join(":", {folder}.Concat(others)))
         Return log
     End Function
 
