@@ -105,6 +105,7 @@ Partial Public Class DataViewerForm
                     End If
                 End If
             Next
+            dbHelper.UpdateLogFileDataLineCount(logFileId, dbHelper.GetLogData(logFileId).Count)
 
             ' Refresh the file list to update the count
             allLogFiles = dbHelper.GetAllImportedFiles("StartDateTime", currentDeviceSerialNumber)

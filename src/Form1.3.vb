@@ -398,14 +398,12 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Called by a data viewer after it saved new units: the menu checks and the list follow them.
+    ''' Called by a data viewer after it saved new units: the unit menu checks follow them.
     ''' </summary>
     Public Sub OnUnitSettingsChanged(sender As Object, e As EventArgs)
         LoadAltitudeSettings()
         LoadTemperatureSettings()
         LoadSpeedUnitSettings()
-        UpdateMapViewMenuChecks()
-        LoadImportedFiles(currentSortColumn)
     End Sub
 
 

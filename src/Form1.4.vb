@@ -210,6 +210,7 @@ Partial Public Class Form1
             Dim devices = MediaDevices.MediaDevice.GetDevices()
             Dim totalFiles As Integer = 0
             Dim copiedFiles As Integer = 0
+            Dim actuallyDownloaded As Integer = 0
 
             For Each device In devices
                 ' The Finally disconnects every device this loop enumerates, DBI3 or not. It also
@@ -306,6 +307,7 @@ Partial Public Class Form1
                                             ' Verify the file was actually copied
                                             If File.Exists(destPath) Then
                                                 lblStatus.Text = $"Successfully downloaded: {fileName}"
+                                                actuallyDownloaded += 1
                                             Else
                                                 lblStatus.Text = $"Failed to download: {fileName}"
                                             End If
@@ -332,9 +334,6 @@ Partial Public Class Form1
                                 lblStatus.Text = "Backup complete! Starting scan..."
                                 SafeSetProgressBarValue(totalFiles)
 
-                                ' Counts every .log file in the folder, including ones from
-                                ' earlier runs, not only this run's copies.
-                                Dim actuallyDownloaded As Integer = Directory.GetFiles(backupDir, "*.log").Length
                                 MessageBox.Show("Backup complete!" & vbNewLine & vbNewLine &
                                       $"Files processed: {copiedFiles}" & vbNewLine &
                                       $"Files downloaded: {actuallyDownloaded}" & vbNewLine &

@@ -40,9 +40,6 @@ Partial Public Class Form1
                 End If
             End If
 
-            ' Update device list in UI
-            UpdateDeviceListAndSelectMostRecent()
-
             lblStatus.Text = "Cleaning data..."
             progressBar.Style = ProgressBarStyle.Marquee
             ' CleanInvalidData runs synchronously on the UI thread and blocks the message loop.
@@ -51,6 +48,9 @@ Partial Public Class Form1
 
             ' Step 2: Data cleanup
             Dim cleanupResult As (invalidDataPointsRemoved As Integer, emptyFilesRemoved As Integer) = dbHelper.CleanInvalidData()
+
+            ' Update device list in UI
+            UpdateDeviceListAndSelectMostRecent()
 
             ' Update UI
             LoadImportedFiles(currentSortColumn)
@@ -106,15 +106,16 @@ Partial Public Class Form1
                 End If
             End If
 
-            ' The device list is refreshed before cleanup, so it reflects the scan even if cleanup
-            ' later throws.
-            UpdateDeviceListAndSelectMostRecent()
             lblStatus.Text = "Cleaning data..."
             progressBar.Style = ProgressBarStyle.Marquee
             Application.DoEvents()
 
             ' Step 2: Data cleanup
             Dim cleanupResult As (invalidDataPointsRemoved As Integer, emptyFilesRemoved As Integer) = dbHelper.CleanInvalidData()
+
+            ' The device list is refreshed after cleanup, so its counts and the most recent
+            ' device leave out the logs that cleanup removed.
+            UpdateDeviceListAndSelectMostRecent()
 
             ' Update UI
             LoadImportedFiles(currentSortColumn)
@@ -227,6 +228,7 @@ Partial Public Class Form1
                         ' Newly imported files may bring in new devices, so the device list is
                         ' reloaded after the import.
                         LoadDeviceComboBox()
+                        UpdateDeviceDisplay()
 
                         ' Show comprehensive results
                         Dim resultsMessage As String =

@@ -49,6 +49,16 @@ Public Class MainWindowTests
         Assert.Contains("Removed 1 files with 0 data lines", report)
         Assert.Equal(4, Directory.GetFiles(DataFolder, "*.log").Length)
         Assert.Equal(3, New DatabaseHelper().GetAllImportedFiles().Count)
+
+        ' Again: nothing new is copied, and the device box counts the logs left after cleaning.
+        Ui.Dialogs.Clear()
+        Ui.Run(Sub() main.Button1.PerformClick())
+        Dim again = Ui.WaitForDialog("Backup Complete")
+        Assert.Contains("Files downloaded: 0", again)
+        Assert.Contains("Files skipped (already existed): 4", again)
+        Ui.WaitForDialog("Workflow Complete")
+        Assert.Equal({"710549-SLIP0009 - 2 files", "802113-SLIP0021 - 1 files"},
+                     Ui.Run(Function() main.cboDeviceSelect.Items.Cast(Of DeviceInfo)().Select(Function(d) d.DisplayText).ToArray()))
     End Sub
 
     <Fact>
@@ -81,6 +91,8 @@ Public Class MainWindowTests
         Assert.Equal(3, New DatabaseHelper().GetAllImportedFiles().Count)
         Assert.Equal({"710549-SLIP0009", "802113-SLIP0021"},
                      Ui.Run(Function() main.cboDeviceSelect.Items.Cast(Of DeviceInfo)().Select(Function(d) d.SerialNumber).ToArray()))
+        Dim selected = Ui.Run(Function() CType(main.cboDeviceSelect.SelectedItem, DeviceInfo))
+        Assert.Equal(Ui.Run(Function() main.lblSerialNumber.Text), selected?.SerialNumber)
 
         ' The same folder again has nothing new to copy.
         Ui.Answer(folder)

@@ -196,6 +196,7 @@ Public Class ViewerTests
         Assert.Contains("Deleted 2 data points.", Ui.WaitForDialog("Delete Complete"))
         Assert.True(68 = rowCount(), String.Join(" | ", Ui.Dialogs))
         Assert.Equal(68, db.GetLogData(IdOf("flight_2025-09-18.log")).Count)
+        Assert.Equal(68, db.GetAllImportedFiles().Single(Function(f) f.FileName = "flight_2025-09-18.log").DataLineCount)
 
         Ui.Answer("Yes")
         Ui.Run(Sub() viewer.btnReload.PerformClick())
