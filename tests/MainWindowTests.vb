@@ -133,6 +133,7 @@ Public Class MainWindowTests
         Ui.Answer(zip, "No")
         Ui.Run(Sub() main.RestoreToolStripMenuItem.PerformClick())
         Assert.Contains("Files restored: 1", Ui.WaitForDialog("Restore Complete"))
+        Ui.WaitFor(Function() main.progressBar.Style = ProgressBarStyle.Continuous)
         Assert.Equal("changed", IO.File.ReadAllText(kept))
         Assert.True(IO.File.Exists(Path.Combine(DataFolder, "flight_2025-09-20.log")))
 

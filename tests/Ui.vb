@@ -72,9 +72,12 @@ Public Module Ui
         End While
     End Sub
 
-    ''' <summary>Waits for a dialog whose caption or text holds the given words, and returns it.</summary>
+    ''' <summary>
+    ''' Waits for a dialog whose caption or text holds the given words, and for it to close, so that
+    ''' the handler that showed it has run on to its next Await; returns the dialog.
+    ''' </summary>
     Public Function WaitForDialog(words As String, Optional seconds As Integer = 60) As String
-        WaitFor(Function() Dialogs.Any(Function(d) d.Contains(words)), seconds)
+        WaitFor(Function() Dialogs.Any(Function(d) d.Contains(words)) AndAlso answered.All(Function(f) f.IsDisposed OrElse Not f.Visible), seconds)
         Return Run(Function() Dialogs.Last(Function(d) d.Contains(words)))
     End Function
 
