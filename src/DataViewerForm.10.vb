@@ -500,9 +500,9 @@ Partial Public Class DataViewerForm
         html.AppendLine("            var coordElements = kmlDoc.getElementsByTagName('coordinates');")
         html.AppendLine("            if (coordElements.length > 0) {")
         html.AppendLine("                var coordText = coordElements[0].textContent.trim();")
-        ' Each non-empty line is read as one "lng,lat[,alt]" tuple. Lines without a parseable
-        ' lat and lng are dropped.
-        html.AppendLine("                var lines = coordText.split('\n');")
+        ' Each whitespace-separated "lng,lat[,alt]" tuple is one point, whether the tuples stand
+        ' on lines or side by side. Tuples without a parseable lat and lng are dropped.
+        html.AppendLine("                var lines = coordText.split(/\s+/);")
         html.AppendLine("                for (var i = 0; i < lines.length; i++) {")
         html.AppendLine("                    var line = lines[i].trim();")
         html.AppendLine("                    if (line) {")

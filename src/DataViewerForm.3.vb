@@ -256,7 +256,9 @@ Partial Public Class DataViewerForm
             seriesPeakAltitude_Points.Points.AddXY(elapsedMinutes, ConvertAltitude(dp.Altitude.Value))
         End If
 
-        If maxROCIndex >= 0 Then
+        ' A climb-rate extreme logged without an altitude has no place on the altitude line, so
+        ' it gets no marker.
+        If maxROCIndex >= 0 AndAlso dataPoints(maxROCIndex).Altitude.HasValue Then
             Dim dp = dataPoints(maxROCIndex)
             Dim elapsedMinutes As Double = (dp.Timestamp - baseTime).TotalMinutes
             ' The climb-rate markers sit on the altitude line, so they are plotted at that point's
@@ -264,7 +266,7 @@ Partial Public Class DataViewerForm
             seriesMaxROC.Points.AddXY(elapsedMinutes, ConvertAltitude(dp.Altitude.Value))
         End If
 
-        If minROCIndex >= 0 Then
+        If minROCIndex >= 0 AndAlso dataPoints(minROCIndex).Altitude.HasValue Then
             Dim dp = dataPoints(minROCIndex)
             Dim elapsedMinutes As Double = (dp.Timestamp - baseTime).TotalMinutes
             seriesMinROC.Points.AddXY(elapsedMinutes, ConvertAltitude(dp.Altitude.Value))
@@ -422,6 +424,9 @@ Partial Public Class DataViewerForm
     ''' Add mouse click selection to the chart
     ''' </summary>
     Private Sub AddChartMouseSelection()
+        ' Removing first keeps one subscription however often the charts are built.
+        RemoveChartMouseHandlers()
+
         ' Add click event handler
         AddHandler chartAltitude.MouseClick, AddressOf Chart_MouseClick
 
@@ -564,8 +569,8 @@ Partial Public Class DataViewerForm
             highlightTimer.Interval = 3000 ' 3 seconds
             ' Tick is raised on the UI thread, so the chart's series can be changed directly here.
             AddHandler highlightTimer.Tick, Sub(s, ev)
-                                                ' Find and remove the selection series
-                                                Dim selection = chart.Series.FirstOrDefault(Function(ser) ser.Name = "SelectionPoint")
+                                                ' Find and remove this click's selection series, not a newer one
+                                                Dim selection = chart.Series.FirstOrDefault(Function(ser) ser Is selectionSeries)
                                                 If selection IsNot Nothing Then
                                                     chart.Series.Remove(selection)
                                                 End If

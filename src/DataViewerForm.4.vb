@@ -375,8 +375,8 @@ Partial Public Class DataViewerForm
 
             Dim baseTime = GetChartElapsedTimeBase(dataPoints)
 
-            ' Get the data point index (1:1 mapping now)
-            Dim dataPointIndex = Math.Min(sb.Value, dataPoints.Count - 1)
+            ' Get the data point index (1:1 mapping now); Scroll is raised before Value changes
+            Dim dataPointIndex = Math.Min(e.NewValue, dataPoints.Count - 1)
 
             ' Stop any pending timer since we're actively scrolling
             If Not scrollUpdateTimer Is Nothing Then

@@ -94,8 +94,10 @@ Partial Public Class DataViewerForm
             ' Count the invalid data points
             Dim invalidGPSCount As Integer = 0
             Dim invalidAltitudeCount As Integer = 0
+            Dim totalInvalidCount As Integer = 0
 
             For Each dp As LogDataPoint In currentDataPoints
+                Dim countedBefore As Integer = invalidGPSCount + invalidAltitudeCount
                 ' Check for invalid GPS coordinates
                 If dp.Latitude.HasValue AndAlso dp.Longitude.HasValue Then
                     ' A zero in either coordinate alone marks the point, so latitude 0 with
@@ -112,12 +114,12 @@ Partial Public Class DataViewerForm
                 If dp.Altitude.HasValue AndAlso dp.Altitude.Value = 0 Then
                     invalidAltitudeCount += 1
                 End If
+
+                ' A point that fails both checks is counted in both totals but once here. For
+                ' example, a point at 0,0 with altitude 0 adds 1 to each count and 1 to the total.
+                If invalidGPSCount + invalidAltitudeCount > countedBefore Then totalInvalidCount += 1
             Next
 
-            ' A point that fails both checks is counted in both totals, so this is a sum of counts
-            ' rather than of distinct points. For example, a point at 0,0 with altitude 0 adds 1
-            ' to each count and 2 to the total.
-            Dim totalInvalidCount As Integer = invalidGPSCount + invalidAltitudeCount
             Dim remainingCount As Integer = currentDataPoints.Count - totalInvalidCount
 
             ' Show confirmation dialog

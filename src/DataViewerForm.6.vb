@@ -97,7 +97,7 @@ Partial Public Class DataViewerForm
             kml.AppendLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
             kml.AppendLine("<kml xmlns=""http://www.opengis.net/kml/2.2"">")
             kml.AppendLine("  <Document>")
-            kml.AppendLine("    <name>Flight Track - " & fileName & "</name>")
+            kml.AppendLine("    <name>Flight Track - " & System.Security.SecurityElement.Escape(fileName) & "</name>")
             kml.AppendLine("    <description>Flight track exported from SelneTo</description>")
 
             ' Add the path line with LineString
@@ -124,9 +124,9 @@ Partial Public Class DataViewerForm
                 ' about 0.11 m of latitude, since 0.000001 degree is roughly 0.11 m. The raw
                 ' stored altitude is written here, while the marker descriptions use
                 ' ConvertAltitude.
-                kml.AppendLine("          " & point.Longitude.Value.ToString("F6") & "," &
-                              point.Latitude.Value.ToString("F6") & "," &
-                              If(point.Altitude Is Nothing, "0", point.Altitude.Value.ToString("F1")))
+                kml.AppendLine("          " & point.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                              point.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                              If(point.Altitude Is Nothing, "0", point.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture)))
             Next
 
             kml.AppendLine("        </coordinates>")
@@ -171,9 +171,9 @@ Partial Public Class DataViewerForm
                 kml.AppendLine("        </IconStyle>")
                 kml.AppendLine("      </Style>")
                 kml.AppendLine("      <Point>")
-                kml.AppendLine("        <coordinates>" & launchPt.Longitude.Value.ToString("F6") & "," &
-                                           launchPt.Latitude.Value.ToString("F6") & "," &
-                                           If(launchPt.Altitude Is Nothing, "0", launchPt.Altitude.Value.ToString("F1")) & "</coordinates>")
+                kml.AppendLine("        <coordinates>" & launchPt.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           launchPt.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           If(launchPt.Altitude Is Nothing, "0", launchPt.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture)) & "</coordinates>")
                 kml.AppendLine("      </Point>")
                 kml.AppendLine("    </Placemark>")
             End If
@@ -190,9 +190,9 @@ Partial Public Class DataViewerForm
                 kml.AppendLine("        </IconStyle>")
                 kml.AppendLine("      </Style>")
                 kml.AppendLine("      <Point>")
-                kml.AppendLine("        <coordinates>" & landingPt.Longitude.Value.ToString("F6") & "," &
-                                           landingPt.Latitude.Value.ToString("F6") & "," &
-                                           If(landingPt.Altitude Is Nothing, "0", landingPt.Altitude.Value.ToString("F1")) & "</coordinates>")
+                kml.AppendLine("        <coordinates>" & landingPt.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           landingPt.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           If(landingPt.Altitude Is Nothing, "0", landingPt.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture)) & "</coordinates>")
                 kml.AppendLine("      </Point>")
                 kml.AppendLine("    </Placemark>")
             End If
@@ -212,9 +212,9 @@ Partial Public Class DataViewerForm
                 kml.AppendLine("        </IconStyle>")
                 kml.AppendLine("      </Style>")
                 kml.AppendLine("      <Point>")
-                kml.AppendLine("        <coordinates>" & peakAltPoint.Longitude.Value.ToString("F6") & "," &
-                                           peakAltPoint.Latitude.Value.ToString("F6") & "," &
-                                           If(peakAltPoint.Altitude Is Nothing, "0", peakAltPoint.Altitude.Value.ToString("F1")) & "</coordinates>")
+                kml.AppendLine("        <coordinates>" & peakAltPoint.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           peakAltPoint.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           If(peakAltPoint.Altitude Is Nothing, "0", peakAltPoint.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture)) & "</coordinates>")
                 kml.AppendLine("      </Point>")
                 kml.AppendLine("    </Placemark>")
             End If
@@ -232,9 +232,9 @@ Partial Public Class DataViewerForm
                 kml.AppendLine("        </IconStyle>")
                 kml.AppendLine("      </Style>")
                 kml.AppendLine("      <Point>")
-                kml.AppendLine("        <coordinates>" & peakSpeedPoint.Longitude.Value.ToString("F6") & "," &
-                                           peakSpeedPoint.Latitude.Value.ToString("F6") & "," &
-                                           If(peakSpeedPoint.Altitude Is Nothing, "0", peakSpeedPoint.Altitude.Value.ToString("F1")) & "</coordinates>")
+                kml.AppendLine("        <coordinates>" & peakSpeedPoint.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           peakSpeedPoint.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           If(peakSpeedPoint.Altitude Is Nothing, "0", peakSpeedPoint.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture)) & "</coordinates>")
                 kml.AppendLine("      </Point>")
                 kml.AppendLine("    </Placemark>")
             End If
@@ -252,9 +252,9 @@ Partial Public Class DataViewerForm
                 kml.AppendLine("        </IconStyle>")
                 kml.AppendLine("      </Style>")
                 kml.AppendLine("      <Point>")
-                kml.AppendLine("        <coordinates>" & maxROCPoint.Longitude.Value.ToString("F6") & "," &
-                                           maxROCPoint.Latitude.Value.ToString("F6") & "," &
-                                           If(maxROCPoint.Altitude Is Nothing, "0", maxROCPoint.Altitude.Value.ToString("F1")) & "</coordinates>")
+                kml.AppendLine("        <coordinates>" & maxROCPoint.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           maxROCPoint.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           If(maxROCPoint.Altitude Is Nothing, "0", maxROCPoint.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture)) & "</coordinates>")
                 kml.AppendLine("      </Point>")
                 kml.AppendLine("    </Placemark>")
             End If
@@ -274,9 +274,9 @@ Partial Public Class DataViewerForm
                 kml.AppendLine("        </IconStyle>")
                 kml.AppendLine("      </Style>")
                 kml.AppendLine("      <Point>")
-                kml.AppendLine("        <coordinates>" & minROCPoint.Longitude.Value.ToString("F6") & "," &
-                                           minROCPoint.Latitude.Value.ToString("F6") & "," &
-                                           If(minROCPoint.Altitude Is Nothing, "0", minROCPoint.Altitude.Value.ToString("F1")) & "</coordinates>")
+                kml.AppendLine("        <coordinates>" & minROCPoint.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           minROCPoint.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," &
+                                           If(minROCPoint.Altitude Is Nothing, "0", minROCPoint.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture)) & "</coordinates>")
                 kml.AppendLine("      </Point>")
                 kml.AppendLine("    </Placemark>")
             End If

@@ -48,7 +48,8 @@ Partial Public Class DataViewerForm
 
                 ' Reload data
                 LoadDataForFile(logFileId)
-                ' This also detaches the chart click and move handlers, not only the strip lines.
+                ' This also leaves the chart click and move handlers attached once, besides
+                ' clearing the strip lines.
                 ClearChartHighlighting()
 
                 ' Select the first row
@@ -125,8 +126,8 @@ Partial Public Class DataViewerForm
                 ' Deleted file no longer exists, go to another file
                 If allLogFiles.Count > 0 Then
                     ' Clamps to the last file when the list shrank; index 5 with 3 files left
-                    ' gives index 2.
-                    currentFileIndex = Math.Min(currentFileIndex, allLogFiles.Count - 1)
+                    ' gives index 2, and no current file (-1) gives the first.
+                    currentFileIndex = Math.Max(0, Math.Min(currentFileIndex, allLogFiles.Count - 1))
                     Dim fallbackFile As LogFileInfo = allLogFiles(currentFileIndex)
                     Dim updatedLogFileId = dbHelper.GetLogFileId(fallbackFile.FilePath)
                     If updatedLogFileId.HasValue Then
@@ -154,8 +155,8 @@ Partial Public Class DataViewerForm
                 chartAltitude.ChartAreas(0).AxisX.StripLines.Clear()
             End If
 
-            ' Remove mouse event handlers temporarily
-            RemoveChartMouseHandlers()
+            ' Attach the mouse event handlers once again, after removing them
+            AddChartMouseSelection()
         Catch ex As Exception
         End Try
     End Sub
@@ -236,7 +237,7 @@ Partial Public Class DataViewerForm
             kmlBuilder.AppendLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
             kmlBuilder.AppendLine("<kml xmlns=""http://www.opengis.net/kml/2.2"">")
             kmlBuilder.AppendLine("  <Document>")
-            kmlBuilder.AppendLine("    <name>Flight Track - " & fileName & "</name>")
+            kmlBuilder.AppendLine("    <name>Flight Track - " & System.Security.SecurityElement.Escape(fileName) & "</name>")
             kmlBuilder.AppendLine("    <description>Flight track exported from SelneTo</description>")
             kmlBuilder.AppendLine("    <Placemark>")
             kmlBuilder.AppendLine("      <name>Flight Track</name>")
@@ -310,7 +311,7 @@ Partial Public Class DataViewerForm
                 kmlBuilder.AppendLine("      <description>Landing Time: " & lastPoint.Timestamp.ToString("yyyy-MM-dd HH:mm:ss") & "</description>")
                 kmlBuilder.AppendLine("      <Style>")
                 kmlBuilder.AppendLine("        <IconStyle>")
-                kmlBuilder.AppendLine("          <color>ffff0000</color>") ' Red color
+                kmlBuilder.AppendLine("          <color>ff0000ff</color>") ' Red color
                 kmlBuilder.AppendLine("        </IconStyle>")
                 kmlBuilder.AppendLine("      </Style>")
                 kmlBuilder.AppendLine("      <Point>")

@@ -143,7 +143,7 @@ Partial Public Class DataViewerForm
                 End If
             End If
         Catch ex As Exception
-            ' Silently handle errors during refresh
+            MessageBox.Show($"Error refreshing the display: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
         ' Other windows are notified even when the reload failed or the log had no points, because
@@ -231,14 +231,20 @@ Partial Public Class DataViewerForm
 
             ' Initialize WebView2 with default environment - started before Show
             Dim initializeAction = Async Sub()
-                                       Await kmlViewerWebView.EnsureCoreWebView2Async()
-                                       ' Removing before adding keeps exactly one
-                                       ' WebMessageReceived subscription, even if this
-                                       ' initialization runs again on the same control.
-                                       RemoveHandler kmlViewerWebView.CoreWebView2.WebMessageReceived, AddressOf KmlViewer_WebMessageReceived
-                                       AddHandler kmlViewerWebView.CoreWebView2.WebMessageReceived, AddressOf KmlViewer_WebMessageReceived
-                                       Dim html As String = GenerateLeafletKMLViewer(kmlContent, fileName)
-                                       kmlViewerWebView.CoreWebView2.NavigateToString(html)
+                                       ' The viewer can be closed, which clears the field, or the
+                                       ' runtime can fail while this runs after Show.
+                                       Try
+                                           Await kmlViewerWebView.EnsureCoreWebView2Async()
+                                           ' Removing before adding keeps exactly one
+                                           ' WebMessageReceived subscription, even if this
+                                           ' initialization runs again on the same control.
+                                           RemoveHandler kmlViewerWebView.CoreWebView2.WebMessageReceived, AddressOf KmlViewer_WebMessageReceived
+                                           AddHandler kmlViewerWebView.CoreWebView2.WebMessageReceived, AddressOf KmlViewer_WebMessageReceived
+                                           Dim html As String = GenerateLeafletKMLViewer(kmlContent, fileName)
+                                           kmlViewerWebView.CoreWebView2.NavigateToString(html)
+                                       Catch ex As Exception
+                                           If kmlViewerForm IsNot Nothing Then MessageBox.Show($"Error opening KML viewer: {ex.Message}", "Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                       End Try
                                    End Sub
             ' This is not awaited, so Show runs while the WebView2 core is still starting.
             ' Navigation happens only after EnsureCoreWebView2Async completes.
@@ -252,7 +258,7 @@ Partial Public Class DataViewerForm
         End Try
     End Sub
 
-    Private Sub UpdateKMLViewer(kmlContent As String, fileName As String)
+    Private Async Sub UpdateKMLViewer(kmlContent As String, fileName As String)
         ' Update an existing KML viewer window with new content
         Try
             ' The viewer stays on the current content when the window has been closed or disposed.
@@ -263,8 +269,10 @@ Partial Public Class DataViewerForm
             ' Update title
             kmlViewerForm.Text = $"KML Viewer - {fileName}"
 
-            ' Generate new HTML and navigate
+            ' Generate new HTML and navigate once the core has started, so that a viewer still
+            ' starting shows this content and not the one it was opened with
             Dim html As String = GenerateLeafletKMLViewer(kmlContent, fileName)
+            Await kmlViewerWebView.EnsureCoreWebView2Async()
             kmlViewerWebView.CoreWebView2.NavigateToString(html)
         Catch ex As Exception
             ' Silently handle errors during update

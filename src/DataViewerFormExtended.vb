@@ -50,6 +50,10 @@ End Sub
 
     Private Sub UpdateSummaryPanel(dataPoints As List(Of LogDataPoint))
         panelSummary.SuspendLayout()
+        ' The previous card's controls are disposed, not only removed, so their handles are freed.
+        For Each oldControl As Control In panelSummary.Controls.Cast(Of Control)().ToList()
+            oldControl.Dispose()
+        Next
         panelSummary.Controls.Clear()
 
         Dim shellPanel As New Panel()

@@ -356,7 +356,7 @@ Public Class DatabaseHelper
                             .FileName = reader("FileName").ToString(),
                             .FilePath = reader("FilePath").ToString(),
                             .FileSize = Convert.ToInt64(reader("FileSize")),
-                            .StartDateTime = If(reader("StartDateTime") Is DBNull.Value, Nothing, Convert.ToDateTime(reader("StartDateTime"))),
+                            .StartDateTime = If(reader("StartDateTime") Is DBNull.Value, CType(Nothing, DateTime?), Convert.ToDateTime(reader("StartDateTime"))),
                             .DataLineCount = Convert.ToInt32(reader("DataLineCount")),
                             .ImportDate = Convert.ToDateTime(reader("ImportDate")),
                             .SerialNumber = If(reader("SerialNumber") Is DBNull.Value, "", reader("SerialNumber").ToString()),
@@ -416,22 +416,22 @@ Public Class DatabaseHelper
                         Dim dataPoint As New LogDataPoint With {
                             .Id = Convert.ToInt64(reader("Id")),
                             .Timestamp = Convert.ToDateTime(reader("Timestamp")),
-                            .Altitude = If(reader("Altitude") Is DBNull.Value, Nothing, Convert.ToDouble(reader("Altitude"))),
-                            .Barometric = If(reader("Barometric") Is DBNull.Value, Nothing, Convert.ToDouble(reader("Barometric"))),
-                            .RateOfClimb = If(reader("RateOfClimb") Is DBNull.Value, Nothing, Convert.ToDouble(reader("RateOfClimb"))),
-                            .TopTS = If(reader("TopTS") Is DBNull.Value, Nothing, Convert.ToInt32(reader("TopTS"))),
-                            .TopT = If(reader("TopT") Is DBNull.Value, Nothing, Convert.ToDouble(reader("TopT"))),
-                            .AmbientTemp = If(reader("AmbientTemp") Is DBNull.Value, Nothing, Convert.ToDouble(reader("AmbientTemp"))),
-                            .AmbientHumidity = If(reader("AmbientHumidity") Is DBNull.Value, Nothing, Convert.ToDouble(reader("AmbientHumidity"))),
-                            .GpsStatus = If(reader("GpsStatus") Is DBNull.Value, Nothing, Convert.ToInt32(reader("GpsStatus"))),
-                            .SpeedOverGround = If(reader("SpeedOverGround") Is DBNull.Value, Nothing, Convert.ToDouble(reader("SpeedOverGround"))),
-                            .CourseOverGround = If(reader("CourseOverGround") Is DBNull.Value, Nothing, Convert.ToDouble(reader("CourseOverGround"))),
-                            .Longitude = If(reader("Longitude") Is DBNull.Value, Nothing, Convert.ToDouble(reader("Longitude"))),
-                            .Latitude = If(reader("Latitude") Is DBNull.Value, Nothing, Convert.ToDouble(reader("Latitude"))),
-                            .MslAltitude = If(reader("MslAltitude") Is DBNull.Value, Nothing, Convert.ToDouble(reader("MslAltitude"))),
-                            .GpsDate = If(reader("GpsDate") Is DBNull.Value, Nothing, Convert.ToInt32(reader("GpsDate"))),
-                            .BatteryVoltage = If(reader("BatteryVoltage") Is DBNull.Value, Nothing, Convert.ToDouble(reader("BatteryVoltage"))),
-                            .BoardTemp = If(reader("BoardTemp") Is DBNull.Value, Nothing, Convert.ToDouble(reader("BoardTemp"))),
+                            .Altitude = If(reader("Altitude") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("Altitude"))),
+                            .Barometric = If(reader("Barometric") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("Barometric"))),
+                            .RateOfClimb = If(reader("RateOfClimb") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("RateOfClimb"))),
+                            .TopTS = If(reader("TopTS") Is DBNull.Value, CType(Nothing, Integer?), Convert.ToInt32(reader("TopTS"))),
+                            .TopT = If(reader("TopT") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("TopT"))),
+                            .AmbientTemp = If(reader("AmbientTemp") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("AmbientTemp"))),
+                            .AmbientHumidity = If(reader("AmbientHumidity") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("AmbientHumidity"))),
+                            .GpsStatus = If(reader("GpsStatus") Is DBNull.Value, CType(Nothing, Integer?), Convert.ToInt32(reader("GpsStatus"))),
+                            .SpeedOverGround = If(reader("SpeedOverGround") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("SpeedOverGround"))),
+                            .CourseOverGround = If(reader("CourseOverGround") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("CourseOverGround"))),
+                            .Longitude = If(reader("Longitude") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("Longitude"))),
+                            .Latitude = If(reader("Latitude") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("Latitude"))),
+                            .MslAltitude = If(reader("MslAltitude") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("MslAltitude"))),
+                            .GpsDate = If(reader("GpsDate") Is DBNull.Value, CType(Nothing, Integer?), Convert.ToInt32(reader("GpsDate"))),
+                            .BatteryVoltage = If(reader("BatteryVoltage") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("BatteryVoltage"))),
+                            .BoardTemp = If(reader("BoardTemp") Is DBNull.Value, CType(Nothing, Double?), Convert.ToDouble(reader("BoardTemp"))),
                             .RawData = If(reader("RawData") Is DBNull.Value, Nothing, reader("RawData").ToString())
                         }
                         logData.Add(dataPoint)
@@ -575,7 +575,8 @@ Public Class DatabaseHelper
                         ' Timestamp < cutoff is strict, so a point stamped exactly at the cutoff
                         ' is kept. Only this file's DataLineCount is recounted.
                         cmd.Parameters.AddWithValue("@LogFileId", logFileId)
-                        cmd.Parameters.AddWithValue("@CutoffTimestamp", cutoffTimestamp)
+                        ' Stored as UTC text, read back as local time: see DeleteDataPointByTimestamp.
+                        cmd.Parameters.AddWithValue("@CutoffTimestamp", cutoffTimestamp.ToUniversalTime())
                         deletedCount = cmd.ExecuteNonQuery()
                     End Using
 
@@ -762,7 +763,9 @@ Public Class DatabaseHelper
                     ' Try exact match
                     Using cmd As New SQLiteCommand("DELETE FROM LogData WHERE LogFileId = @LogFileId AND Timestamp = @TimestampLike", connection, transaction)
                         cmd.Parameters.AddWithValue("@LogFileId", logFileId)
-                        cmd.Parameters.AddWithValue("@TimestampLike", timestamp.ToString("dd/MM/yyyy h:mm:ss tt"))
+                        ' Points are stored as UTC text and read back as local time, so the time is
+                        ' turned back to UTC to match the stored text.
+                        cmd.Parameters.AddWithValue("@TimestampLike", timestamp.ToUniversalTime())
                         deletedCount = cmd.ExecuteNonQuery()
                     End Using
 
@@ -815,17 +818,24 @@ Public Class DatabaseHelper
             Using checkCmd As New SQLiteCommand("PRAGMA table_info(LogData);", connection)
                 Using reader As SQLiteDataReader = checkCmd.ExecuteReader()
                     Dim hasId As Boolean = False
+                    Dim columns As New List(Of String)
                     While reader.Read()
                         ' This check ignores case, unlike the column check in MigrateDatabase.
                         If reader("name").ToString().ToLower() = "id" Then
                             hasId = True
                             Exit While
                         End If
+                        columns.Add(reader("name").ToString())
                     End While
                     If Not hasId Then
-                        ' Add the Id column
-                        Using alterCmd As New SQLiteCommand("ALTER TABLE LogData ADD COLUMN Id INTEGER PRIMARY KEY AUTOINCREMENT;", connection)
+                        ' SQLite cannot add a primary key column, so the table is renamed, made
+                        ' anew with the Id column by InitializeDatabase and refilled from the old.
+                        Using alterCmd As New SQLiteCommand("ALTER TABLE LogData RENAME TO LogDataWithoutId;", connection)
                             alterCmd.ExecuteNonQuery()
+                        End Using
+                        InitializeDatabase()
+                        Using copyCmd As New SQLiteCommand($"INSERT INTO LogData ({String.Join(", ", columns)}) SELECT {String.Join(", ", columns)} FROM LogDataWithoutId; DROP TABLE LogDataWithoutId;", connection)
+                            copyCmd.ExecuteNonQuery()
                         End Using
                     End If
                 End Using

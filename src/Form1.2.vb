@@ -49,7 +49,7 @@ Partial Public Class Form1
             kmlBuilder.AppendLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
             kmlBuilder.AppendLine("<kml xmlns=""http://www.opengis.net/kml/2.2"">")
             kmlBuilder.AppendLine("  <Document>")
-            kmlBuilder.AppendLine("    <name>Flight Track - " & fileName & "</name>")
+            kmlBuilder.AppendLine("    <name>Flight Track - " & System.Security.SecurityElement.Escape(fileName) & "</name>")
             kmlBuilder.AppendLine("    <description>Flight track exported from SelneTo</description>")
             
             ' Calculate flight statistics
@@ -111,7 +111,7 @@ Partial Public Class Form1
             For Each dataPoint As LogDataPoint In validPoints
                 ' Altitude is written raw in meters with no unit conversion, and a point with no
                 ' altitude is placed at 0.
-                kmlBuilder.AppendLine("          " & dataPoint.Longitude.Value.ToString("F6") & "," & dataPoint.Latitude.Value.ToString("F6") & "," & If(dataPoint.Altitude.HasValue, dataPoint.Altitude.Value.ToString("F1"), "0"))
+                kmlBuilder.AppendLine("          " & dataPoint.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & dataPoint.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & If(dataPoint.Altitude.HasValue, dataPoint.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture), "0"))
             Next
             
             kmlBuilder.AppendLine("        </coordinates>")
@@ -135,7 +135,7 @@ Partial Public Class Form1
                     kmlBuilder.AppendLine("        </IconStyle>")
                     kmlBuilder.AppendLine("      </Style>")
                     kmlBuilder.AppendLine("      <Point>")
-                    kmlBuilder.AppendLine("        <coordinates>" & maxAltitudePoint.Longitude.Value.ToString("F6") & "," & maxAltitudePoint.Latitude.Value.ToString("F6") & "," & If(maxAltitudePoint.Altitude.HasValue, maxAltitudePoint.Altitude.Value.ToString("F1"), "0") & "</coordinates>")
+                    kmlBuilder.AppendLine("        <coordinates>" & maxAltitudePoint.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & maxAltitudePoint.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & If(maxAltitudePoint.Altitude.HasValue, maxAltitudePoint.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture), "0") & "</coordinates>")
                     kmlBuilder.AppendLine("      </Point>")
                     kmlBuilder.AppendLine("    </Placemark>")
                 End If
@@ -157,7 +157,7 @@ Partial Public Class Form1
                     kmlBuilder.AppendLine("        </IconStyle>")
                     kmlBuilder.AppendLine("      </Style>")
                     kmlBuilder.AppendLine("      <Point>")
-                    kmlBuilder.AppendLine("        <coordinates>" & maxBalloonTempPoint.Longitude.Value.ToString("F6") & "," & maxBalloonTempPoint.Latitude.Value.ToString("F6") & "," & If(maxBalloonTempPoint.Altitude.HasValue, maxBalloonTempPoint.Altitude.Value.ToString("F1"), "0") & "</coordinates>")
+                    kmlBuilder.AppendLine("        <coordinates>" & maxBalloonTempPoint.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & maxBalloonTempPoint.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & If(maxBalloonTempPoint.Altitude.HasValue, maxBalloonTempPoint.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture), "0") & "</coordinates>")
                     kmlBuilder.AppendLine("      </Point>")
                     kmlBuilder.AppendLine("    </Placemark>")
                 End If
@@ -175,7 +175,7 @@ Partial Public Class Form1
                 kmlBuilder.AppendLine("        </IconStyle>")
                 kmlBuilder.AppendLine("      </Style>")
                 kmlBuilder.AppendLine("      <Point>")
-                kmlBuilder.AppendLine("        <coordinates>" & launchPoint.Longitude.Value.ToString("F6") & "," & launchPoint.Latitude.Value.ToString("F6") & "," & If(launchPoint.Altitude.HasValue, launchPoint.Altitude.Value.ToString("F1"), "0") & "</coordinates>")
+                kmlBuilder.AppendLine("        <coordinates>" & launchPoint.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & launchPoint.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & If(launchPoint.Altitude.HasValue, launchPoint.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture), "0") & "</coordinates>")
                 kmlBuilder.AppendLine("      </Point>")
                 kmlBuilder.AppendLine("    </Placemark>")
                 
@@ -192,7 +192,7 @@ Partial Public Class Form1
                 kmlBuilder.AppendLine("        </IconStyle>")
                 kmlBuilder.AppendLine("      </Style>")
                 kmlBuilder.AppendLine("      <Point>")
-                kmlBuilder.AppendLine("        <coordinates>" & landingPoint.Longitude.Value.ToString("F6") & "," & landingPoint.Latitude.Value.ToString("F6") & "," & If(landingPoint.Altitude.HasValue, landingPoint.Altitude.Value.ToString("F1"), "0") & "</coordinates>")
+                kmlBuilder.AppendLine("        <coordinates>" & landingPoint.Longitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & landingPoint.Latitude.Value.ToString("F6", CultureInfo.InvariantCulture) & "," & If(landingPoint.Altitude.HasValue, landingPoint.Altitude.Value.ToString("F1", CultureInfo.InvariantCulture), "0") & "</coordinates>")
                 kmlBuilder.AppendLine("      </Point>")
                 kmlBuilder.AppendLine("    </Placemark>")
             End If
@@ -217,7 +217,7 @@ Partial Public Class Form1
         kmlBuilder.AppendLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
         kmlBuilder.AppendLine("<kml xmlns=""http://www.opengis.net/kml/2.2"">")
         kmlBuilder.AppendLine("  <Document>")
-        kmlBuilder.AppendLine("    <name>Flight Track - " & fileName & "</name>")
+        kmlBuilder.AppendLine("    <name>Flight Track - " & System.Security.SecurityElement.Escape(fileName) & "</name>")
         kmlBuilder.AppendLine("    <description>No valid GPS data found in this log file.</description>")
         kmlBuilder.AppendLine("  </Document>")
         kmlBuilder.AppendLine("</kml>")
@@ -225,15 +225,15 @@ Partial Public Class Form1
     End Function
     
     ''' <summary>
-    ''' The exception message is placed directly into the description text.
+    ''' The exception message is placed, XML-escaped, into the description text.
     ''' </summary>
     Private Function GenerateErrorKML(fileName As String, errorMessage As String) As String
         Dim kmlBuilder As New StringBuilder()
         kmlBuilder.AppendLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
         kmlBuilder.AppendLine("<kml xmlns=""http://www.opengis.net/kml/2.2"">")
         kmlBuilder.AppendLine("  <Document>")
-        kmlBuilder.AppendLine("    <name>Flight Track - " & fileName & "</name>")
-        kmlBuilder.AppendLine("    <description>Error generating KML: " & errorMessage & "</description>")
+        kmlBuilder.AppendLine("    <name>Flight Track - " & System.Security.SecurityElement.Escape(fileName) & "</name>")
+        kmlBuilder.AppendLine("    <description>Error generating KML: " & System.Security.SecurityElement.Escape(errorMessage) & "</description>")
         kmlBuilder.AppendLine("  </Document>")
         kmlBuilder.AppendLine("</kml>")
         Return kmlBuilder.ToString()

@@ -467,21 +467,21 @@ Partial Public Class Form1
                     End If
 
                     ' Check for maximum altitude
-                    Dim maxAlt = logData.Where(Function(p) p.Altitude.HasValue).Max(Function(p) p.Altitude.Value)
+                    Dim maxAlt = logData.Where(Function(p) p.Altitude.HasValue).Select(Function(p) p.Altitude.Value).DefaultIfEmpty().Max()
                     If maxAlt > report.MaxAltitude Then
                         report.MaxAltitude = maxAlt
                         report.MaxAltitudeFile = logFile
                     End If
 
                     ' Check for maximum rate of climb
-                    Dim maxROC = logData.Where(Function(p) p.RateOfClimb.HasValue).Max(Function(p) p.RateOfClimb.Value)
+                    Dim maxROC = logData.Where(Function(p) p.RateOfClimb.HasValue).Select(Function(p) p.RateOfClimb.Value).DefaultIfEmpty().Max()
                     If maxROC > report.MaxRateOfClimb Then
                         report.MaxRateOfClimb = maxROC
                         report.MaxRateOfClimbFile = logFile
                     End If
 
                     ' Check for maximum descent rate (most negative value)
-                    Dim maxDescent = logData.Where(Function(p) p.RateOfClimb.HasValue).Min(Function(p) p.RateOfClimb.Value)
+                    Dim maxDescent = logData.Where(Function(p) p.RateOfClimb.HasValue).Select(Function(p) p.RateOfClimb.Value).DefaultIfEmpty().Min()
                     ' The smallest rate of climb is the steepest descent, so this compares with
                     ' "<" against a value that starts at zero.
                     If maxDescent < report.MaxDescentRate Then
@@ -490,14 +490,14 @@ Partial Public Class Form1
                     End If
 
                     ' Check for maximum speed over ground
-                    Dim maxSpeed = logData.Where(Function(p) p.SpeedOverGround.HasValue).Max(Function(p) p.SpeedOverGround.Value)
+                    Dim maxSpeed = logData.Where(Function(p) p.SpeedOverGround.HasValue).Select(Function(p) p.SpeedOverGround.Value).DefaultIfEmpty().Max()
                     If maxSpeed > report.MaxSpeedOverGround Then
                         report.MaxSpeedOverGround = maxSpeed
                         report.MaxSpeedOverGroundFile = logFile
                     End If
 
                     ' Check for maximum top temperature
-                    Dim maxTopT = logData.Where(Function(p) p.TopT.HasValue).Max(Function(p) p.TopT.Value)
+                    Dim maxTopT = logData.Where(Function(p) p.TopT.HasValue).Select(Function(p) p.TopT.Value).DefaultIfEmpty().Max()
                     If maxTopT > report.MaxTopT Then
                         report.MaxTopT = maxTopT
                         report.MaxTopTFile = logFile

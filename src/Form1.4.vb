@@ -140,6 +140,8 @@ Partial Public Class Form1
                                                 End Sub
 
             reportForm.ShowDialog()
+            ' A form shown with ShowDialog is not disposed when it closes
+            reportForm.Dispose()
         Catch ex As Exception
             ' Only the error path resets the status here. On success the ReportLoaded handler does
             ' it.
@@ -288,9 +290,12 @@ Partial Public Class Form1
                                         lblStatus.Text = $"Backing up: {fileName}"
                                         Application.DoEvents()
 
-                                        ' Do the file copy with timeout
+                                        ' Do the file copy with timeout, into a part file that
+                                        ' becomes the log only once it is complete, so a timed-out
+                                        ' or failed copy is fetched again on the next run
                                         Try
-                                            Dim copyTask = Task.Run(Sub() device.DownloadFile(deviceFile, destPath))
+                                            Dim partPath As String = destPath & ".part"
+                                            Dim copyTask = Task.Run(Sub() device.DownloadFile(deviceFile, partPath))
                                             ' Each file gets up to 30 seconds. On timeout the file
                                             ' is left uncopied and the next one starts.
                                             Dim success = copyTask.Wait(TimeSpan.FromSeconds(30))
@@ -305,7 +310,8 @@ Partial Public Class Form1
                                             End If
 
                                             ' Verify the file was actually copied
-                                            If File.Exists(destPath) Then
+                                            If File.Exists(partPath) Then
+                                                File.Move(partPath, destPath)
                                                 lblStatus.Text = $"Successfully downloaded: {fileName}"
                                                 actuallyDownloaded += 1
                                             Else

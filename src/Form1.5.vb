@@ -193,6 +193,9 @@ Partial Public Class Form1
 
                     ' Step 1: Copy files from selected folder to app data folder
                     Dim copyResult As CopyResult = Await CopyNewFilesAsync(selectedPath, appDataFolder)
+                    If Not String.IsNullOrEmpty(copyResult.ErrorMessage) Then
+                        MessageBox.Show($"Error copying log files: {copyResult.ErrorMessage}", "Copy Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    End If
 
                     ' When nothing was copied, the data folder is not rescanned or cleaned, and
                     ' the other counts are never computed.
@@ -246,7 +249,7 @@ Partial Public Class Form1
                         ' The scan covers the whole data folder, not just the copied files. Its
                         ' totals can therefore exceed the copy counts.
                         MessageBox.Show(resultsMessage, "Add Log Files Complete", MessageBoxButtons.OK, MessageBoxIcon.Information)
-                    Else
+                    ElseIf String.IsNullOrEmpty(copyResult.ErrorMessage) Then
                         ' No new files found
                         MessageBox.Show("No new files found to copy. All files in the selected folder already exist in the application data folder.", "No New Files", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     End If

@@ -360,6 +360,8 @@ Partial Public Class Form1
 
                 ' Unsubscribe from the event after dialog closes
                 RemoveHandler dataViewer.LogFileDeleted, AddressOf OnLogFileDeleted
+                ' A form shown with ShowDialog is not disposed when it closes
+                dataViewer.Dispose()
 
                 Try
                     ' Ensure the main window regains focus when the dialog closes

@@ -157,7 +157,7 @@ Public Class LogFileParser
         End If
 
         Dim result As Double
-        If Double.TryParse(value, result) Then
+        If Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, result) Then
             Return result
         End If
 
@@ -171,7 +171,7 @@ Public Class LogFileParser
         End If
 
         Dim result As Double
-        If Double.TryParse(value, result) Then
+        If Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, result) Then
             Return result
         End If
 
@@ -212,7 +212,7 @@ Public Class LogFileParser
             coordValue = value.Substring(0, value.Length - 1)
         End If
         Dim result As Double
-        If Double.TryParse(coordValue, result) Then
+        If Double.TryParse(coordValue, NumberStyles.Float, CultureInfo.InvariantCulture, result) Then
             ' Convert from DDMM.MMMMMM format to DD.DDDDDD format
             Dim decimalValue As Double = ConvertDdmmToDecimal(result)
             ' Apply direction sign
@@ -253,6 +253,7 @@ Public Class LogFileParser
                         Case "TOPTS" : dataPoint.TopTS = ParseInteger(value)
                         Case "TOPT" : dataPoint.TopT = ParseDouble(value)
                         Case "AMBT" : dataPoint.AmbientTemp = ParseDouble(value)
+                        Case "AMBHUM" : dataPoint.AmbientHumidity = ParseDouble(value)
                         Case "GPSS" : dataPoint.GpsStatus = ParseInteger(value)
                         Case "SOG" : dataPoint.SpeedOverGround = ParseSOG(value)
                         Case "COG" : dataPoint.CourseOverGround = ParseDouble(value)

@@ -65,8 +65,14 @@ Public Class LogFileScanner
                                 parsedFile.FirmwareVersion
                             )
 
-                            ' Insert log data
-                            dbHelper.InsertLogDataBatch(logFileId, parsedFile.DataPoints)
+                            ' Insert log data; if that fails, the file record goes too, so a
+                            ' later scan imports the file again
+                            Try
+                                dbHelper.InsertLogDataBatch(logFileId, parsedFile.DataPoints)
+                            Catch
+                                dbHelper.DeleteLogFileAndData(logFileId)
+                                Throw
+                            End Try
 
                             ' Add to imported files list
                             result.ImportedFiles.Add(New LogFileInfo() With {

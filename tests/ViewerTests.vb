@@ -89,9 +89,14 @@ Public Class ViewerTests
         Assert.Contains("<name>Flight Track - flight_2025-09-20.log</name>", IO.File.ReadAllText(Path.Combine(DataFolder, "flight_2025-09-20.kml")))
         Assert.False(IO.File.Exists(Path.Combine(DataFolder, "flight_2025-09-18.kml")))
 
+        ' The open map follows, its coordinates dot-decimal where a comma is the decimal mark.
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
         Ui.Run(Sub() viewer.btnPrevious.PerformClick())
+        Threading.Thread.CurrentThread.CurrentCulture = culture
         Assert.Equal("flight_2025-09-18.log", Summary(viewer, "File name"))
         Assert.Equal(90, Ui.Run(Function() viewer.dgvData.RowCount))
+        Assert.Contains("7.441000,46.512500,120.0", Ui.Run(Function() Peek(Of Microsoft.Web.WebView2.WinForms.WebView2)(viewer, "kmlViewerWebView").Text))
     End Sub
 
     <Fact>
@@ -197,11 +202,31 @@ Public Class ViewerTests
         Assert.True(68 = rowCount(), String.Join(" | ", Ui.Dialogs))
         Assert.Equal(68, db.GetLogData(IdOf("flight_2025-09-18.log")).Count)
         Assert.Equal(68, db.GetAllImportedFiles().Single(Function(f) f.FileName = "flight_2025-09-18.log").DataLineCount)
+        Assert.Equal(1, db.DeleteDataPointByTimestamp(IdOf("flight_2025-09-18.log"), points(50).Timestamp))
 
         Ui.Answer("Yes")
         Ui.Run(Sub() viewer.btnReload.PerformClick())
         Assert.Contains("Original data restored with 90 data points.", Ui.WaitForDialog("Reload Complete"))
         Assert.Equal(90, rowCount())
+    End Sub
+
+    <Fact>
+    Public Sub ALogWithAClimbLoggedWithoutAltitudeChartsAndCleanCountsEachBadPointOnce()
+        Dim line = "ALT={0} BAR=998.8 ROC={1} TOPTS=1 TOPT=40.0 AMBT=17.2 AMBHUM=55.0 GPSS=1 SOG=001.0 COG=70.0 LONG={2}E LAT={3}N MSLALT=120.0 GPSDAT=011125 BATM=4.1 BRDT=35.2"
+        IO.File.WriteAllLines(Path.Combine(DataFolder, "gaps.log"), {"SN=900001-TEST FWVER=1.0 DATE=2025-11-01 TIME=09:00:00",
+            String.Format(line, "100", "0.5", "726.460000", "4630.750000"), String.Format(line, "X", "9.9", "726.460000", "4630.750000"),
+            String.Format(line, "0", "0.0", "0.000000", "0.000000"), String.Format(line, "200", "-1.0", "726.470000", "4630.760000")})
+        Call New LogFileScanner(db).ScanFolder(DataFolder, Nothing)
+
+        Dim viewer = OpenViewer("gaps.log")
+
+        Assert.DoesNotContain(Ui.Dialogs, Function(d) d.Contains("Error loading data"))
+        Assert.Equal(3, Ui.Run(Function() viewer.chartAltitude.Series("Altitude").Points.Count))
+        Ui.Answer("No")
+        Ui.Run(Sub() viewer.btnClean.PerformClick())
+        Dim confirm = Ui.WaitForDialog("Confirm Clean")
+        Assert.Contains("Total to remove: 1 points", confirm)
+        Assert.Contains("Remaining points: 3", confirm)
     End Sub
 
     <Fact>
