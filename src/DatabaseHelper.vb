@@ -834,7 +834,8 @@ Public Class DatabaseHelper
                             alterCmd.ExecuteNonQuery()
                         End Using
                         InitializeDatabase()
-                        Using copyCmd As New SQLiteCommand($"INSERT INTO LogData ({String.Join(", ", columns)}) SELECT {String.Join(", ", columns)} FROM LogDataWithoutId; DROP TABLE LogDataWithoutId;", connection)
+                        Dim columnList As String = String.Join(", ", columns)
+                        Using copyCmd As New SQLiteCommand($"INSERT INTO LogData ({columnList}) SELECT {columnList} FROM LogDataWithoutId; DROP TABLE LogDataWithoutId;", connection)
                             copyCmd.ExecuteNonQuery()
                         End Using
                     End If
