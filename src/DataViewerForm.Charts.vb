@@ -104,14 +104,14 @@ Partial Public Class DataViewerForm
         seriesSOG.Enabled = (secondaryYAxisMode = SecondaryYAxisModes.SOG)
 
         ' Add series for peak speed (purple with diamond markers)
-        Dim seriesPeakAltitude As New System.Windows.Forms.DataVisualization.Charting.Series("Peak Speed (Purple Diamond)")
-        seriesPeakAltitude.ChartType = SeriesChartType.Point
-        seriesPeakAltitude.Color = Color.Purple
-        seriesPeakAltitude.MarkerStyle = MarkerStyle.Diamond
-        seriesPeakAltitude.MarkerSize = 10
-        seriesPeakAltitude.YAxisType = AxisType.Secondary
-        seriesPeakAltitude.IsVisibleInLegend = False ' Hidden from legend
-        seriesPeakAltitude.Enabled = (secondaryYAxisMode = SecondaryYAxisModes.SOG)
+        Dim seriesPeakSpeed As New System.Windows.Forms.DataVisualization.Charting.Series("Peak Speed (Purple Diamond)")
+        seriesPeakSpeed.ChartType = SeriesChartType.Point
+        seriesPeakSpeed.Color = Color.Purple
+        seriesPeakSpeed.MarkerStyle = MarkerStyle.Diamond
+        seriesPeakSpeed.MarkerSize = 10
+        seriesPeakSpeed.YAxisType = AxisType.Secondary
+        seriesPeakSpeed.IsVisibleInLegend = False ' Hidden from legend
+        seriesPeakSpeed.Enabled = (secondaryYAxisMode = SecondaryYAxisModes.SOG)
 
         ' Add series for current position marker (orange vertical line)
         Dim seriesCurrentPosition As New System.Windows.Forms.DataVisualization.Charting.Series("Current Position (Orange)")
@@ -122,13 +122,13 @@ Partial Public Class DataViewerForm
         seriesCurrentPosition.IsVisibleInLegend = False ' Hidden from legend
 
         ' Add series for key points markers
-        Dim seriesPeakAltitude_Points As New System.Windows.Forms.DataVisualization.Charting.Series("Peak Altitude (Purple Diamond)")
-        seriesPeakAltitude_Points.ChartType = SeriesChartType.Point
-        seriesPeakAltitude_Points.Color = Color.Purple
-        seriesPeakAltitude_Points.MarkerStyle = MarkerStyle.Diamond
-        seriesPeakAltitude_Points.MarkerSize = 10
-        seriesPeakAltitude_Points.YAxisType = AxisType.Primary
-        seriesPeakAltitude_Points.IsVisibleInLegend = False ' Hidden from legend
+        Dim seriesPeakAltitude As New System.Windows.Forms.DataVisualization.Charting.Series("Peak Altitude (Purple Diamond)")
+        seriesPeakAltitude.ChartType = SeriesChartType.Point
+        seriesPeakAltitude.Color = Color.Purple
+        seriesPeakAltitude.MarkerStyle = MarkerStyle.Diamond
+        seriesPeakAltitude.MarkerSize = 10
+        seriesPeakAltitude.YAxisType = AxisType.Primary
+        seriesPeakAltitude.IsVisibleInLegend = False ' Hidden from legend
 
         Dim seriesMaxROC As New System.Windows.Forms.DataVisualization.Charting.Series("Max Climb Rate (Green Diamond)")
         seriesMaxROC.ChartType = SeriesChartType.Point
@@ -253,7 +253,7 @@ Partial Public Class DataViewerForm
         If peakAltitudeIndex >= 0 Then
             Dim dp = dataPoints(peakAltitudeIndex)
             Dim elapsedMinutes As Double = (dp.Timestamp - baseTime).TotalMinutes
-            seriesPeakAltitude_Points.Points.AddXY(elapsedMinutes, ConvertAltitude(dp.Altitude.Value))
+            seriesPeakAltitude.Points.AddXY(elapsedMinutes, ConvertAltitude(dp.Altitude.Value))
         End If
 
         ' A climb-rate extreme logged without an altitude has no place on the altitude line, so
@@ -282,7 +282,7 @@ Partial Public Class DataViewerForm
         If peakSOGIndex >= 0 Then
             Dim dp = dataPoints(peakSOGIndex)
             Dim elapsedMinutes As Double = (dp.Timestamp - baseTime).TotalMinutes
-            seriesPeakAltitude.Points.AddXY(elapsedMinutes, ConvertSpeed(dp.SpeedOverGround.Value))
+            seriesPeakSpeed.Points.AddXY(elapsedMinutes, ConvertSpeed(dp.SpeedOverGround.Value))
         End If
 
         ' Add line series to maintain order in legend
@@ -295,13 +295,13 @@ Partial Public Class DataViewerForm
         chartAltitude.Series.Add(seriesCurrentPosition)
 
         ' Add key point markers to chart
-        chartAltitude.Series.Add(seriesPeakAltitude_Points)
+        chartAltitude.Series.Add(seriesPeakAltitude)
         chartAltitude.Series.Add(seriesMaxROC)
         chartAltitude.Series.Add(seriesMinROC)
         chartAltitude.Series.Add(seriesMaxTopT)
 
         ' Add peak SOG point with diamond marker
-        chartAltitude.Series.Add(seriesPeakAltitude)
+        chartAltitude.Series.Add(seriesPeakSpeed)
 
         ' Configure chart appearance based on secondary axis mode
         If secondaryYAxisMode = SecondaryYAxisModes.SOG Then
@@ -316,7 +316,7 @@ Partial Public Class DataViewerForm
             seriesBalloonTemp.Enabled = False
             seriesMaxTopT.Enabled = False
             seriesSOG.Enabled = True
-            seriesPeakAltitude.Enabled = True
+            seriesPeakSpeed.Enabled = True
         Else
             ConfigureAltitudeChart(chartAltitude,
                            "Altitude and Temperature Over Time",
@@ -329,7 +329,7 @@ Partial Public Class DataViewerForm
             seriesBalloonTemp.Enabled = True
             seriesMaxTopT.Enabled = True
             seriesSOG.Enabled = False
-            seriesPeakAltitude.Enabled = False
+            seriesPeakSpeed.Enabled = False
         End If
 
         ' Create the scroll bar for navigation

@@ -398,18 +398,18 @@ Partial Public Class DataViewerForm
             If validPoints.Count = 0 Then Return GenerateNoDataHtml()
 
             ' Calculate statistics
-            Dim maxAltitudeFt As Double? = Nothing
+            Dim maxAltitude As Double? = Nothing
             Dim maxROC As Double? = Nothing
             Dim maxROD As Double? = Nothing
-            Dim maxAirTemp As Double? = Nothing
+            Dim maxBalloonTemp As Double? = Nothing
 
             ' Statistics cover every row, including rows without a GPS fix, while the point count,
             ' date range and duration below use only validPoints.
             For Each point As LogDataPoint In dataPoints
                 If point IsNot Nothing Then
                     ' Track maximum altitude
-                    If point.Altitude.HasValue AndAlso (maxAltitudeFt Is Nothing OrElse point.Altitude.Value > maxAltitudeFt) Then
-                        maxAltitudeFt = CDbl(point.Altitude.Value)
+                    If point.Altitude.HasValue AndAlso (maxAltitude Is Nothing OrElse point.Altitude.Value > maxAltitude) Then
+                        maxAltitude = CDbl(point.Altitude.Value)
                     End If
 
                     ' Track maximum climb and descent rates
@@ -421,8 +421,8 @@ Partial Public Class DataViewerForm
                     End If
 
                     ' Track maximum temp
-                    If point.TopT.HasValue AndAlso (maxAirTemp Is Nothing OrElse point.TopT.Value > maxAirTemp) Then
-                        maxAirTemp = point.TopT.Value
+                    If point.TopT.HasValue AndAlso (maxBalloonTemp Is Nothing OrElse point.TopT.Value > maxBalloonTemp) Then
+                        maxBalloonTemp = point.TopT.Value
                     End If
 
                 End If
@@ -471,10 +471,10 @@ Partial Public Class DataViewerForm
             ' 90.5 minutes. The result is negative if the rows are not in ascending time order.
             html &= "        <strong>Duration:</strong> " & (validPoints.Last().Timestamp - validPoints.First().Timestamp).TotalMinutes.ToString("F1") & " minutes</p>" & vbCrLf
 
-            html &= "        <p class='stats'><strong>Peak Altitude:</strong> " & If(maxAltitudeFt.HasValue, ConvertAltitude(maxAltitudeFt.Value).ToString("F1") & " " & GetAltitudeUnit(), "N/A") & "<BR>" & vbCrLf
+            html &= "        <p class='stats'><strong>Peak Altitude:</strong> " & If(maxAltitude.HasValue, ConvertAltitude(maxAltitude.Value).ToString("F1") & " " & GetAltitudeUnit(), "N/A") & "<BR>" & vbCrLf
             html &= "        <strong>Max Climb rate:</strong> " & If(maxROC.HasValue, ConvertROC(maxROC.Value).ToString("F1") & " " & GetROCUnit(), "N/A") & "<BR>" & vbCrLf
             html &= "        <strong>Max Descent rate:</strong> " & If(maxROD.HasValue, ConvertROC(maxROD.Value).ToString("F1") & " " & GetROCUnit(), "N/A") & "<BR>" & vbCrLf
-            html &= "        <strong>Max Balloon Temp:</strong> " & If(maxAirTemp.HasValue, ConvertTemperature(maxAirTemp.Value).ToString("F1") & " " & GetTemperatureUnit(), "N/A") & "</p>" & vbCrLf
+            html &= "        <strong>Max Balloon Temp:</strong> " & If(maxBalloonTemp.HasValue, ConvertTemperature(maxBalloonTemp.Value).ToString("F1") & " " & GetTemperatureUnit(), "N/A") & "</p>" & vbCrLf
 
             html &= "    </div>" & vbCrLf
 

@@ -90,8 +90,8 @@ Partial Public Class DataViewerForm
                     Dim tagDict = TryCast(chartAltitude.Tag, Dictionary(Of String, Object))
                     ' Without cached points, the Y2 range is left as it was.
                     If tagDict IsNot Nothing AndAlso tagDict.ContainsKey("DataPoints") Then
-                        Dim dp = DirectCast(tagDict("DataPoints"), List(Of LogDataPoint))
-                        If dp IsNot Nothing Then SetYAxis2RangeForSOG(dp)
+                        Dim dataPoints = DirectCast(tagDict("DataPoints"), List(Of LogDataPoint))
+                        If dataPoints IsNot Nothing Then SetYAxis2RangeForSOG(dataPoints)
                     End If
                 End If
             End If
@@ -302,7 +302,7 @@ Partial Public Class DataViewerForm
         If j < 0 Then Return False
         Dim pathM As Double = SumPathHaversineMeters(dataPoints, candidateStart, j)
         Dim disp As Double = NetDisplacementMeters(dataPoints, candidateStart, j)
-        Dim sogMin As Double = MeanSpeedOverGround(dataPoints, candidateStart, j)
+        Dim sogMean As Double = MeanSpeedOverGround(dataPoints, candidateStart, j)
         ' Under 3 m of path and 8 m of net displacement counts as standing still.
         If pathM < 3R AndAlso disp < 8R Then Return False
         ' Straightness of the track. A path of 1 m or less gives 0.
@@ -336,7 +336,7 @@ Partial Public Class DataViewerForm
                 Dim dispRel As Boolean = primaryDisp >= preDisp * If(relaxed, 1.35R, 1.55R) + If(relaxed, 8R, 11R)
                 Dim sogRel As Boolean = sogPrim >= sogPre0 + If(relaxed, 0.07R, 0.1R)
                 Dim minEsc As Double = If(relaxed, 26R, 32R)
-                Return disp >= minEsc AndAlso (dispRel OrElse sogRel) AndAlso sogMin >= If(relaxed, 0.14R, 0.17R)
+                Return disp >= minEsc AndAlso (dispRel OrElse sogRel) AndAlso sogMean >= If(relaxed, 0.14R, 0.17R)
             ElseIf dataPoints(0) Is Nothing OrElse dataPoints(candidateStart) Is Nothing Then
                 Return False
             ElseIf (dataPoints(candidateStart).Timestamp - dataPoints(0).Timestamp).TotalSeconds < 28.0R Then
@@ -352,13 +352,13 @@ Partial Public Class DataViewerForm
         Dim sogAdd As Double = If(relaxed, 0.11R, 0.15R)
         ' Strict example: a prior displacement of 20 m requires at least 20 * 1.62 + 15 = 47.4 m.
         Dim dispEscape As Boolean = disp >= priorDisp * dispMult + dispAdd
-        Dim sogEscape As Boolean = sogMin >= priorSog + sogAdd
+        Dim sogEscape As Boolean = sogMean >= priorSog + sogAdd
         Dim minEsc2 As Double = If(relaxed, 28R, 36R)
         ' Below the displacement floor, only a clear speed increase can still pass.
         If disp < minEsc2 AndAlso Not sogEscape Then Return False
         If Not dispEscape AndAlso Not sogEscape Then Return False
         ' Even after escaping the baseline, the mean speed must clear an absolute minimum.
-        Return sogMin >= If(relaxed, 0.14R, 0.18R)
+        Return sogMean >= If(relaxed, 0.14R, 0.18R)
     End Function
 
     Private Function MeanResultantLengthDegrees(degrees As List(Of Double)) As Double

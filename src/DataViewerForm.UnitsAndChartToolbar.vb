@@ -398,11 +398,11 @@ Partial Public Class DataViewerForm
                 Case Else : Exit Sub
             End Select
 
-            Dim the As Series = Nothing
+            Dim toggledSeries As Series = Nothing
             For Each s In chartAltitude.Series
-                If s.Name = seriesName Then the = s : Exit For
+                If s.Name = seriesName Then toggledSeries = s : Exit For
             Next
-            If the Is Nothing Then Exit Sub
+            If toggledSeries Is Nothing Then Exit Sub
 
             If seriesName = "Ambient Temp" OrElse seriesName = "Balloon Temp" Then
                 ' In SOG mode the temperature checkboxes still change state but leave the series'
@@ -413,7 +413,7 @@ Partial Public Class DataViewerForm
                 End If
             End If
 
-            the.Enabled = chk.Checked
+            toggledSeries.Enabled = chk.Checked
             chartAltitude.Invalidate()
         Catch ex As Exception
         End Try

@@ -323,12 +323,12 @@ Public Class DatabaseHelper
         Select Case sortBy.ToLower()
             ' Only the fixed column names below are concatenated into the SQL; the device filter
             ' goes in as a parameter. Matching ignores case, and any unknown key falls back to
-            ' StartDateTime. The key "datelines" sorts by DataLineCount.
+            ' StartDateTime. The key "datalines" sorts by DataLineCount.
             Case "filename"
                 sql &= " ORDER BY FileName"
             Case "filesize"
                 sql &= " ORDER BY FileSize"
-            Case "datelines"
+            Case "datalines"
                 sql &= " ORDER BY DataLineCount"
             Case "importdate"
                 sql &= " ORDER BY ImportDate"
@@ -697,10 +697,10 @@ Public Class DatabaseHelper
                     While reader.Read()
                         ' GROUP_CONCAT returns NULL only when every firmware value for the serial
                         ' is NULL.
-                        Dim firmversion As String = If(reader("FirmwareVersions") Is DBNull.Value, "Unknown", reader("FirmwareVersions").ToString())
+                        Dim firmwareVersion As String = If(reader("FirmwareVersions") Is DBNull.Value, "Unknown", reader("FirmwareVersions").ToString())
                         Dim device As New DeviceInfo With {
                             .SerialNumber = reader("SerialNumber").ToString(),
-                            .FirmwareVersion = firmversion,
+                            .FirmwareVersion = firmwareVersion,
                             .FileCount = Convert.ToInt32(reader("FileCount"))
                         }
                         devices.Add(device)

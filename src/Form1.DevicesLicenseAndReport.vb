@@ -330,11 +330,11 @@ Partial Public Class Form1
                 ' 1.6 times as wide, so together they fill the width. Example: a 580-pixel list
                 ' leaves 560, giving four 100-pixel columns and one 160-pixel column.
                 Dim Colwidth As Integer = CInt(availableWidth / 5.6)
-                Dim ColwidthX16 As Integer = CInt(Colwidth * 1.6)
+                Dim fileNameColwidth As Integer = CInt(Colwidth * 1.6)
 
                 colDate.Width = Colwidth
                 colStartTime.Width = Colwidth
-                colFileName.Width = ColwidthX16
+                colFileName.Width = fileNameColwidth
                 colFirmwareVersion.Width = Colwidth
                 colDataLines.Width = Colwidth
 
@@ -342,7 +342,7 @@ Partial Public Class Form1
                 ' file name, firmware, data lines.
                 lstLogFiles.Columns(0).Width = Colwidth
                 lstLogFiles.Columns(1).Width = Colwidth
-                lstLogFiles.Columns(2).Width = ColwidthX16
+                lstLogFiles.Columns(2).Width = fileNameColwidth
                 lstLogFiles.Columns(3).Width = Colwidth
                 lstLogFiles.Columns(4).Width = Colwidth
 

@@ -387,7 +387,7 @@ Partial Public Class Form1
             Case 3 ' Firmware Version
                 columnName = "FirmwareVersion"
             Case 4 ' Data Lines
-                columnName = "DateLines"
+                columnName = "DataLines"
             Case Else
                 columnName = "StartDateTime"
         End Select

@@ -221,7 +221,7 @@ Partial Public Class Form1
                 colStartTime.Text = "Start Time ▼"
             Case "filename"
                 colFileName.Text = "File Name ▼"
-            Case "datelines"
+            Case "datalines"
                 colDataLines.Text = "Data Lines ▼"
             Case "firmwareversion"
                 colFirmwareVersion.Text = "Firmware ▼"
