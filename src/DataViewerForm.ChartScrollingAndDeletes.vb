@@ -5,12 +5,6 @@ Imports System.ComponentModel
 Partial Public Class DataViewerForm
     Inherits System.Windows.Forms.Form
 
-    ' This value ensures the bottom of the scrollbar aligns perfectly with the minimize button's bottom.
-
-    ' --- Chart Scroll Bar fields ---
-
-    ' --- Chart configuration methods ---
-
     ''' <summary>
     ''' Configures the altitude chart with proper chart area settings for dual Y-axes
     ''' </summary>
@@ -468,8 +462,6 @@ Partial Public Class DataViewerForm
         Try
             If dataPointIndex >= 0 AndAlso dataPointIndex < dataPoints.Count Then
                 Dim baseTime = GetChartElapsedTimeBase(dataPoints)
-                Dim elapsed = dataPoints(dataPointIndex).Timestamp - baseTime
-                Dim minutes = elapsed.TotalMinutes
 
                 ' Update the data display for the selected point
                 UpdateDataDisplay(dataPointIndex, dataPoints, baseTime)
@@ -527,9 +519,6 @@ Partial Public Class DataViewerForm
 
             ' Highlight the row corresponding to the midpoint of the current view
             If midpointIndex >= 0 AndAlso midpointIndex < dataPoints.Count Then
-                ' This local variable is not used elsewhere in the method
-                Dim selectedPoint = dataPoints(midpointIndex)
-
                 ' Data grid highlighting removed to prevent top row highlighting
             End If
         Catch ex As Exception

@@ -458,7 +458,6 @@ Partial Public Class DataViewerForm
 
             ' Convert mouse coordinates to chart coordinates
             Dim x As Double = chartArea.AxisX.PixelPositionToValue(e.X)
-            Dim y As Double = chartArea.AxisY.PixelPositionToValue(e.Y)
 
             ' Find the closest data point by time
             Dim baseTime As DateTime = GetChartElapsedTimeBase(dataPoints)

@@ -5,11 +5,6 @@ Imports System.Windows.Forms.DataVisualization.Charting
 Partial Public Class DataViewerForm
     Inherits Form
 
-#Region "Summary panel"
-
-#End Region
-    ' DataGridView properties
-
 Private Sub dgvData_CellValueNeeded(sender As Object, e As DataGridViewCellValueEventArgs) Handles dgvData.CellValueNeeded
     ' Virtual-mode lookup. Rows outside the current list, or a list that is not set, show an empty
     ' cell.
@@ -82,7 +77,7 @@ End Sub
         summaryLayout.AutoSizeMode = AutoSizeMode.GrowAndShrink
         summaryLayout.BackColor = Color.Transparent
         summaryLayout.Padding = New Padding(4, 4, 4, 4)
-        summaryLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, 200))
+        summaryLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Absolute, SummaryLabelColumnWidth))
         summaryLayout.ColumnStyles.Add(New ColumnStyle(SizeType.Percent, 100))
         summaryCard.Controls.Add(summaryLayout)
 

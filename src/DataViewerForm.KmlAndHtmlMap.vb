@@ -134,7 +134,7 @@ Partial Public Class DataViewerForm
             kml.AppendLine("    </Placemark>")
 
             ' Serialize per-vertex times and altitudes as JSON and add as a hidden metadata placemark
-            Dim vertexTimes As List(Of String) = validPoints.Select(Function(p) DirectCast(p.Timestamp.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fffZ"), String)).ToList()
+            Dim vertexTimes As List(Of String) = validPoints.Select(Function(p) p.Timestamp.ToUniversalTime().ToString("yyyy-MM-ddTHH:mm:ss.fffZ")).ToList()
             ' A missing altitude becomes 0 here, as it does in the coordinates, so the two lists
             ' stay consistent.
             Dim vertexAlts As List(Of Double) = validPoints.Select(Function(p) Math.Round(If(p.Altitude, 0.0), 2)).ToList()
@@ -409,7 +409,7 @@ Partial Public Class DataViewerForm
                 If point IsNot Nothing Then
                     ' Track maximum altitude
                     If point.Altitude.HasValue AndAlso (maxAltitude Is Nothing OrElse point.Altitude.Value > maxAltitude) Then
-                        maxAltitude = CDbl(point.Altitude.Value)
+                        maxAltitude = point.Altitude.Value
                     End If
 
                     ' Track maximum climb and descent rates

@@ -3,7 +3,6 @@ Imports System.Data.SQLite
 Imports System.IO
 Imports System.Management
 Imports System.Net.Mime.MediaTypeNames
-Imports System.Reflection.Metadata.ILOpcode
 Imports System.Security.AccessControl
 Imports System.Security.Cryptography
 Imports System.Text

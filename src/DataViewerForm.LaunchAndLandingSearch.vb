@@ -476,7 +476,7 @@ Partial Public Class DataViewerForm
             Dim maxF As Double = If(relaxed, 0.62R, 0.52R)
             ' Rejects when too many steps descend. For example, 6 of 10 pairs gives 0.6, above the
             ' strict 0.52.
-            If dec / CDbl(pairs) > maxF Then Return False
+            If dec / pairs > maxF Then Return False
         End If
         Dim strongNeg As Integer = 0
         Dim rocN As Integer = 0
@@ -488,7 +488,7 @@ Partial Public Class DataViewerForm
         Next
         ' The share of strong sink readings is judged only with at least 6 climb-rate readings.
         If rocN >= 6 Then
-            If strongNeg / CDbl(rocN) > If(relaxed, 0.28R, 0.18R) Then Return False
+            If strongNeg / rocN > If(relaxed, 0.28R, 0.18R) Then Return False
         End If
         Return True
     End Function

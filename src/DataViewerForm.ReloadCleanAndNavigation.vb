@@ -4,12 +4,6 @@ Imports System.Windows.Forms.DataVisualization.Charting
 Partial Public Class DataViewerForm
     Inherits System.Windows.Forms.Form
 
-    ' Instance variables
-
-    ' Navigation support
-
-    ' Event for when log files are deleted during cleaning
-
     Private Sub btnReload_Click(sender As Object, e As EventArgs) Handles btnReload.Click
         Try
             ' Requires a loaded list and an index inside it. Otherwise there is no file to reload.

@@ -6,15 +6,6 @@ Imports System.Windows.Forms.DataVisualization.Charting
 Partial Public Class DataViewerForm
     Inherits System.Windows.Forms.Form
 
-#Region "Constants"
-#End Region
-
-#Region "Private Fields"
-#End Region
-
-#Region "Controls"
-#End Region
-
 #Region "Map Helper Methods"
     Private Function GenerateErrorHtml(errorMessage As String) As String
         ' This returns a standalone page with the message placed inside the error box.
@@ -139,8 +130,7 @@ Partial Public Class DataViewerForm
     Private Sub CreateChartToggles()
         If chartToolbarFlowPanel Is Nothing Then Exit Sub
         With chartToolbarFlowPanel
-            ' This always evaluates to 192.
-            Dim toolbarButtonWidth As Integer = Math.Max(140, 192)
+            Dim toolbarButtonWidth As Integer = 192
             .SuspendLayout()
             ' Clearing first lets this method be called again to rebuild the toolbar without
             ' duplicating controls.

@@ -396,7 +396,7 @@ Public Class DatabaseHelper
         Return New ImportStats With {.TotalFiles = 0, .TotalSize = 0, .TotalDataLines = 0}
     End Function
 
-#Region "Database Modification Methods (Layer 1 - Raw SQL Commands)"
+#Region "Database Modification Methods"
 
     ''' <summary>
     ''' Retrieves all log data records for a specific log file ID

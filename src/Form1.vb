@@ -137,9 +137,9 @@ Partial Public Class Form1
                 ' A zero total would divide by zero, and a Marquee bar ignores Value, so both
                 ' cases only update the label.
                 If total > 0 AndAlso progressBar.Style = ProgressBarStyle.Continuous Then
-                    ' CDbl forces floating division before scaling. For example, 1 of 3 gives 33.3
+                    ' / divides in floating point before scaling. For example, 1 of 3 gives 33.3
                     ' and CInt makes it 33, while 12 of 10 gives 120 and is clamped to 100 below.
-                    Dim progressValue As Integer = CInt((current / CDbl(total)) * 100)
+                    Dim progressValue As Integer = CInt(current / total * 100)
                     ' Ensure progress value is within valid range (0-100)
                     progressValue = Math.Max(progressBar.Minimum, Math.Min(progressValue, progressBar.Maximum))
                     progressBar.Value = progressValue
